@@ -50,6 +50,9 @@ Public Class FormMain
         Dim iCurPos As Integer
         Dim flgImgDisplayed As Boolean = False
 
+        ' Mono raises Load again when it re-creates the window (ShowInTaskbar changes); the work
+        ' below is done once per form, and clsApi is Nothing only the first time.
+        If clsApi IsNot Nothing Then Exit Sub
         Me.Text = Application.ProductName & " Ver" & Application.ProductVersion
         Me.Icon = My.Resources.MagDesktopCover
 
