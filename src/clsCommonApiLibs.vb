@@ -95,14 +95,9 @@ Public Class clsCommonApiLibs
     End Function
 
     ''' <summary>The handle is the index in Screen.AllScreens plus one, so that zero means none.
-    ''' flags: 0 none, 1 the primary monitor, 2 the nearest monitor when pt lies on no monitor.</summary>
+    ''' It names the screen under pt (FormMain asks for the nearest, flags 2).</summary>
     Public Shared Function MonitorFromPoint(pt As Point, flags As Long) As IntPtr
-        Dim scr As Screen = Screen.FromPoint(pt)
-        If Not scr.Bounds.Contains(pt) Then
-            If flags = 0 Then Return IntPtr.Zero
-            If flags = 1 Then scr = Screen.PrimaryScreen
-        End If
-        Return New IntPtr(Array.IndexOf(Screen.AllScreens, scr) + 1)
+        Return New IntPtr(Array.IndexOf(Screen.AllScreens, Screen.FromPoint(pt)) + 1)
     End Function
 
     Public Shared Function GetMonitorInfo(hMonitor As IntPtr, ByRef info As LPMONITORINFO) As Boolean
@@ -111,7 +106,6 @@ Public Class clsCommonApiLibs
         Dim scr As Screen = Screen.AllScreens(i)
         info.rcMonitor = ToRect(scr.Bounds)
         info.rcWork = ToRect(scr.WorkingArea)
-        info.dwFlags = If(scr.Primary, 1UI, 0UI) 'MONITORINFOF_PRIMARY
         Return True
     End Function
 

@@ -1,5 +1,3 @@
-Imports System.Reflection
-
 ''' <summary>
 ''' FormMain as the program runs it: created and shown (Load), then driven through its events
 ''' and its menu items. Private members are reached by reflection.
