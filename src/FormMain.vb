@@ -57,7 +57,7 @@ Public Class FormMain
         Me.Icon = My.Resources.MagDesktopCover
 
         ' すでに起動済みかどうか調べて多重起動なら終了する
-        If System.Diagnostics.Process.GetProcessesByName(Application.ProductName).Length > 12 Then
+        If System.Diagnostics.Process.GetProcessesByName(Application.ProductName).Length > 1 Then
             Me.Close()
             Exit Sub
         End If
@@ -468,7 +468,9 @@ Public Class FormMain
                             Continue For
                         Else
                             If flgImgDisplayed = False Then
+                                Dim imgOld As Image = Me.BackgroundImage
                                 Me.BackgroundImage = Image.FromFile(myEnv.BackgroundImageFile(myVal.BackgroundImageArrayPos))
+                                If imgOld IsNot Nothing Then imgOld.Dispose()
                                 flgImgDisplayed = True
                                 Exit For
                             End If
@@ -523,7 +525,9 @@ Public Class FormMain
                 For i = 0 To strPath.Length - 1
                     Try
                         If flgImgDisplayed = False Then
+                            Dim imgOld As Image = Me.BackgroundImage
                             Me.BackgroundImage = Image.FromFile(strPath(i))
+                            If imgOld IsNot Nothing Then imgOld.Dispose()
                             flgImgDisplayed = True
                         End If
                         myEnv.BackgroundImageFile(iFileCount) = strPath(i)

@@ -113,6 +113,27 @@ Public Class FormMainTests
         Assert.True(Screen.FromPoint(Cursor.Position).WorkingArea.Contains(f.Location))
     End Sub
 
+    ' Mono names another process by its runtime's file, so the first instance runs under a copy of
+    ' the runtime (/proc/self/exe) named MagDesktopCover, as the exe is on Windows. The second,
+    ' started as the README does, finds it and closes.
+    <Fact>
+    Public Sub Start_SecondInstanceCloses()
+        ' The exe beside the runner (xunit shadow-copies the one it loads, without its config).
+        Dim exe As String = """" & IO.Path.Combine(Application.StartupPath, "MagDesktopCover.exe") & """"
+        Dim runtime As String = IO.Path.Combine(dir, "MagDesktopCover")
+        IO.File.Copy("/proc/self/exe", runtime)
+        Using first As Process = Process.Start(runtime, exe)
+            Try
+                Using second As Process = Process.Start("mono", exe)
+                    Assert.True(second.WaitForExit(30000))
+                End Using
+            Finally
+                first.Kill()
+                first.WaitForExit()
+            End Try
+        End Using
+    End Sub
+
     <Fact>
     Public Sub RightClick_OpensMenu_LeftClickEscEnterCloseIt()
         Dim f As FormMain = Start()
